@@ -43,7 +43,7 @@ Public Class RunGadgetHelper
     ''' Walks the items recursively and returns their names. The pattern is tested on the item
     ''' name only. A skipped folder still has its children processed.
     ''' </summary>
-    Public Function EnumProjectItems(ByVal projItems As ProjectItems, ByVal zipHelper As Ionic.Utils.Zip.ZipFile, ByVal rootDirectory As String) As String
+    Public Function EnumProjectItems(ByVal projItems As ProjectItems, ByVal zipHelper As Ionic.Zip.ZipFile, ByVal rootDirectory As String) As String
         Dim removeFromPacking As Boolean
         Dim path As String
 
@@ -96,7 +96,7 @@ Public Class RunGadgetHelper
         Try
 
             Dim curDir As String = System.IO.Path.GetDirectoryName(projItem.FullName)
-            Using targetZipfile As New Ionic.Utils.Zip.ZipFile(m_RootGadgetPath & m_appName & ".zip")
+            Using targetZipfile As New Ionic.Zip.ZipFile(m_RootGadgetPath & m_appName & ".zip")
                 targetZipfile.TempFileFolder = My.Computer.FileSystem.SpecialDirectories.Temp
                 EnumProjectItems(projItem.ProjectItems, targetZipfile, curDir)
                 targetZipfile.Save()
