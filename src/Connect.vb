@@ -3,25 +3,20 @@ Imports System.Runtime.InteropServices
 Imports EnvDTE
 Imports EnvDTE80
 
-#Region "Read me when starting ?"
-
-'''<summary>The object for implementing an Add-in.</summary>
-'''<seealso class='IDTExtensibility2' />
-#End Region
-
 ''' <summary>
 ''' Add-in entry object. It puts a RunVistaGadget button on the Tools menu and runs the gadget
 ''' build when that button is clicked.
 ''' </summary>
+'''<seealso class='IDTExtensibility2' />
 Public Class Connect : Implements IDTExtensibility2 : Implements IDTCommandTarget
-#Region "Read me before starting"
+#Region "Fields"
 
     Private _applicationObject As DTE2
     Private _addInInstance As AddIn
 
 #End Region
 
-#Region "appid"
+#Region "OnConnection"
     Public Sub OnConnection(ByVal application As Object, ByVal connectMode As ext_ConnectMode, ByVal addInInst As Object, ByRef custom As Array) Implements IDTExtensibility2.OnConnection
         _applicationObject = DirectCast(application, DTE2)
         _addInInstance = DirectCast(addInInst, AddIn)
@@ -72,7 +67,7 @@ Public Class Connect : Implements IDTExtensibility2 : Implements IDTCommandTarge
     End Sub
 #End Region
 
-#Region "read me when starting ?"
+#Region "Other IDTExtensibility2 events"
     Public Sub OnDisconnection(ByVal disconnectMode As Extensibility.ext_DisconnectMode, ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnDisconnection
     End Sub
 
@@ -86,7 +81,7 @@ Public Class Connect : Implements IDTExtensibility2 : Implements IDTCommandTarge
     End Sub
 #End Region
 
-#Region "read me when starting ?"
+#Region "QueryStatus"
     Public Sub QueryStatus(ByVal commandName As String, ByVal neededText As vsCommandStatusTextWanted, ByRef status As vsCommandStatus, ByRef commandText As Object) Implements IDTCommandTarget.QueryStatus
         ' Status is set only when no text is asked for. The name checked is the add-in's full
         ' name plus the command name.
@@ -102,7 +97,7 @@ Public Class Connect : Implements IDTExtensibility2 : Implements IDTCommandTarge
     End Sub
 #End Region
 
-#Region "Add here the code which handle the command"
+#Region "Exec"
     Public Sub Exec(ByVal commandName As String, ByVal executeOption As vsCommandExecOption, ByRef varIn As Object, ByRef varOut As Object, ByRef handled As Boolean) Implements IDTCommandTarget.Exec
         ' Stays False for any other command or execute option, so the editor handles those
         ' itself.
