@@ -49,8 +49,8 @@ Public Class Connect : Implements IDTExtensibility2 : Implements IDTCommandTarge
                 toolsMenuName = "Tools"
             End Try
 
-            Dim ms As Microsoft.VisualStudio.CommandBars.CommandBars = CType(_applicationObject.CommandBars, Microsoft.VisualStudio.CommandBars.CommandBars)
-            Dim menuBarCommandBar As Microsoft.VisualStudio.CommandBars.CommandBar = ms.Item("MenuBar")
+            Dim commandBars As Microsoft.VisualStudio.CommandBars.CommandBars = CType(_applicationObject.CommandBars, Microsoft.VisualStudio.CommandBars.CommandBars)
+            Dim menuBarCommandBar As Microsoft.VisualStudio.CommandBars.CommandBar = commandBars.Item("MenuBar")
 
             ' The Tools menu is found by its localized caption, so toolsMenuName must match
             ' the menu text the editor shows.
@@ -106,7 +106,7 @@ Public Class Connect : Implements IDTExtensibility2 : Implements IDTCommandTarge
             If commandName = "RunVistaGadget.Connect.RunVistaGadget" Then
                 ' Changed documents are saved before packing, because the archive reads the
                 ' files from disk.
-                SaveAllChandgedFiles()
+                SaveAllChangedFiles()
 
                 Dim runGadgetHelper As RunGadgetHelper = New RunGadgetHelper(_applicationObject)
                 runGadgetHelper.RunGadget()
@@ -120,7 +120,7 @@ Public Class Connect : Implements IDTExtensibility2 : Implements IDTCommandTarge
     ''' Saves only documents with unsaved changes. Documents that are already saved are not
     ''' touched.
     ''' </summary>
-    Private Sub SaveAllChandgedFiles()
+    Private Sub SaveAllChangedFiles()
         Dim msg As String = "This windows have been saved: "
         For Each doc As EnvDTE.Document In _applicationObject.Documents
             If doc.Saved = False Then

@@ -8,7 +8,7 @@ Public Class RunGadgetHelper
     Private m_applicationObject As DTE2
     Private m_appName As String = String.Empty
     Private m_RootGadgetPath As String = String.Empty
-    Private m_ForbidenFilesRegExpr As String = String.Empty
+    Private m_ForbiddenFilesRegExpr As String = String.Empty
 
     Public Sub New(ByVal applicationObject As DTE2)
         m_applicationObject = applicationObject
@@ -24,10 +24,10 @@ Public Class RunGadgetHelper
         ' External DTDs and entities in Settings.xml are not resolved.
         doc.XmlResolver = Nothing
 
-        Dim settingFilePath As String = Reflection.Assembly.GetCallingAssembly.Location
+        Dim assemblyPath As String = Reflection.Assembly.GetCallingAssembly.Location
         ' Removes "<assembly name>.dll" from the location to get its folder. For example,
         ' C:\AddIns\RunVistaGadget.dll becomes C:\AddIns\Settings.xml.
-        doc.Load(System.IO.Path.Combine(settingFilePath.Replace(System.Reflection.Assembly.GetCallingAssembly.GetName.Name + ".dll", ""), "Settings.xml"))
+        doc.Load(System.IO.Path.Combine(assemblyPath.Replace(System.Reflection.Assembly.GetCallingAssembly.GetName.Name + ".dll", ""), "Settings.xml"))
 
         ' Each element must exist. If one is missing, indexing the empty list gives Nothing
         ' and reading InnerText throws.
@@ -35,7 +35,7 @@ Public Class RunGadgetHelper
         ' This value is joined directly to the file name, so it must end with a path
         ' separator.
         m_RootGadgetPath = doc.GetElementsByTagName("OutputGadgetDirectory")(0).InnerText
-        m_ForbidenFilesRegExpr = doc.GetElementsByTagName("ForbiddenFilesRegExpr")(0).InnerText
+        m_ForbiddenFilesRegExpr = doc.GetElementsByTagName("ForbiddenFilesRegExpr")(0).InnerText
 
     End Sub
 
@@ -51,7 +51,7 @@ Public Class RunGadgetHelper
         For Each projItem As ProjectItem In projItems
             res += projItem.Name & vbNewLine
             removeFromPacking = False
-            If System.Text.RegularExpressions.Regex.IsMatch(projItem.Name, m_ForbidenFilesRegExpr) Then
+            If System.Text.RegularExpressions.Regex.IsMatch(projItem.Name, m_ForbiddenFilesRegExpr) Then
                 removeFromPacking = True
             End If
 
@@ -88,17 +88,17 @@ Public Class RunGadgetHelper
 
         ' The collection index starts at 1. With no project open, this throws outside the Try
         ' block.
-        Dim projItem As Project = m_applicationObject.Solution.Projects.Item(1)
+        Dim project As Project = m_applicationObject.Solution.Projects.Item(1)
         ' Deleting the old zip means the archive always starts empty.
         If System.IO.File.Exists(m_RootGadgetPath & m_appName & ".zip") Then
             System.IO.File.Delete(m_RootGadgetPath & m_appName & ".zip")
         End If
         Try
 
-            Dim curDir As String = System.IO.Path.GetDirectoryName(projItem.FullName)
+            Dim projectDirectory As String = System.IO.Path.GetDirectoryName(project.FullName)
             Using targetZipfile As New Ionic.Zip.ZipFile(m_RootGadgetPath & m_appName & ".zip")
                 targetZipfile.TempFileFolder = My.Computer.FileSystem.SpecialDirectories.Temp
-                EnumProjectItems(projItem.ProjectItems, targetZipfile, curDir)
+                EnumProjectItems(project.ProjectItems, targetZipfile, projectDirectory)
                 targetZipfile.Save()
             End Using
 
