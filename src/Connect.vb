@@ -58,7 +58,7 @@ Public Class Connect : Implements IDTExtensibility2 : Implements IDTCommandTarge
             Dim toolsPopup As Microsoft.VisualStudio.CommandBars.CommandBarPopup = toolsControl
 
             Try
-                Dim runVistaGadgetCommand As Command = commands.AddNamedCommand2(_addInInstance, "RunVistaGadget", "RunVistaGadget", "Executes the command for RunVistaGadget", True, 156, Nothing, 3, 3, vsCommandControlType.vsCommandControlTypeButton)
+                Dim runVistaGadgetCommand As Command = commands.AddNamedCommand2(_addInInstance, "RunVistaGadget", "RunVistaGadget", "Executes the command for RunVistaGadget", True, 156, Nothing, vsCommandStatus.vsCommandStatusSupported + vsCommandStatus.vsCommandStatusEnabled, vsCommandStyle.vsCommandStylePictAndText, vsCommandControlType.vsCommandControlTypeButton)
                 ' Position 1 puts the button at the top of the Tools popup.
                 runVistaGadgetCommand.AddControl(toolsPopup.CommandBar, 1)
             Catch argumentException As System.ArgumentException
